@@ -715,3 +715,24 @@ Class ___PSDebug
     End Function
 
 End Class
+
+''' <summary>
+''' How much ___PSDebug writes. Modes are compared as numbers (a line is written when its mode is
+''' at or below the current one) and read from the registry with Val, so Off is 0.
+''' </summary>
+Public Enum DebugMode
+    Off = 0
+    Normal = 1
+    Verbose = 2
+End Enum
+
+''' <summary>
+''' How ___PSDebug.Append moves the indent level: Outdent and ResetIndent before the line is
+''' written, Indent after it.
+''' </summary>
+Public Enum DebugIndent
+    None = 0
+    Indent = 1
+    Outdent = 2
+    ResetIndent = 3
+End Enum
