@@ -114,9 +114,10 @@ Public Class frmFacebookBrowser
     End Sub
 
     Private Sub frmFacebookBrowser_FormClosing(ByVal sender As Object, ByVal e As System.Windows.Forms.FormClosingEventArgs) Handles Me.FormClosing
-        ' Only a user close marks the sign-in cancelled. Other close reasons keep the current
-        ' value.
-        If e.CloseReason = CloseReason.UserClosing Then
+        ' Only a user close of the shown window marks the sign-in cancelled. Other close reasons,
+        ' and the modal loop ending after the token's Hide (which Mono reports as UserClosing),
+        ' keep the current value.
+        If e.CloseReason = CloseReason.UserClosing AndAlso Me.Visible Then
             Me.Cancelled = True
         End If
         RemoveHandler _closeTimer.Tick, AddressOf CloseTimerTick

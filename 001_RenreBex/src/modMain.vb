@@ -378,7 +378,7 @@ Module modMain
                             'selection when the post is being done for real
                             '
                             lfrmEdit.optPage.Checked = True
-                            lfrmEdit.cboPages.SelectedValue = mclsFacebook.LastPageID
+                            lfrmEdit.cboPages.SelectedValue = CDec(mclsFacebook.LastPageID)
                             lfrmEdit.cboPages.Enabled = True
 
                         Else
