@@ -49,7 +49,7 @@ Public Class CTwitter
         Dim msg As String
 
         msg = "Start CTwitter.PostTweet: " & strTweet
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         Try
 
@@ -59,7 +59,7 @@ Public Class CTwitter
             mTwitterContext.UpdateStatus(strTweet)
 
             msg = "Tweet posted"
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
             PostTweet = True
 
         Catch ex As Exception
@@ -70,7 +70,7 @@ Public Class CTwitter
 
                 msLastError.Clear()
                 msLastError.Append(ex.Message)
-                BRDebug.AppendException(DebugMode.Normal, ex)
+                ___PSDebug.AppendException(DebugMode.Normal, ex)
 
                 PostTweet = False
 
@@ -82,7 +82,7 @@ Public Class CTwitter
         End Try
 
         msg = "Finish CTwitter.PostTweet"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
     End Function
 
@@ -90,7 +90,7 @@ Public Class CTwitter
 
         Dim msg As String
         msg = "Start CTwitter.GetLatestTweet for " & UserName
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         Dim Tweet As QuareraTweet = Nothing
 
@@ -122,7 +122,7 @@ Public Class CTwitter
                 Tweet.Status = enTweetStatus.OK
 
                 msg = "Got Tweet : " & Tweet.Text
-                BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             Next
 
@@ -132,12 +132,12 @@ Public Class CTwitter
             msLastError.Append(ex.Message)
 
             msg = "Error getting Tweet : " & ex.Message
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
         End Try
 
         msg = "Finish CTwitter.GetLatestTweet"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
         Return Tweet
 
@@ -147,14 +147,14 @@ Public Class CTwitter
 
         Dim msg As String
         msg = "Start CTwitter.GetTweetsSinceID for " & UserName
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         Dim Tweets As New List(Of QuareraTweet)
 
         Try
 
             msg = "Creating context"
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             mTwitterContext = New TwitterContext(mTwitterAuthoriser)
 
@@ -166,7 +166,7 @@ Public Class CTwitter
             End If
 
             msg = "Retrieving Tweets"
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             ' Ordered by CreatedAt ascending, so the list starts with the oldest post.
             Dim response As TwitterQueryable(Of Status) =
@@ -182,7 +182,7 @@ Public Class CTwitter
             Dim TweetMedia As List(Of LinqToTwitter.MediaEntity)
 
             msg = "Enumerating Tweets"
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             For Each Tweet In response
 
@@ -195,10 +195,10 @@ Public Class CTwitter
                 newTweet.ID = Tweet.StatusID
 
                 msg = "Got Tweet : " & newTweet.Text
-                BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
                 msg = "Enumerating Media URLs"
-                BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
                 TweetMedia = Tweet.Entities.MediaEntities
                 ' Only the first photo entity is downloaded, because of the Exit For. Other media
@@ -208,7 +208,7 @@ Public Class CTwitter
                     If Media.Type.ToUpper = "PHOTO" Then
                         newTweet.LocalImagePath = GetImage(Media.MediaUrl)
                         msg = "Found image : " & newTweet.LocalImagePath
-                        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
                         Exit For
                     End If
 
@@ -226,12 +226,12 @@ Public Class CTwitter
             msLastError.Append(ex.Message)
 
             msg = "Error getting Tweets : " & ex.Message
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
         End Try
 
         msg = "Finish CTwitter.GetTweetsSinceID"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
         Return Tweets
 
@@ -243,13 +243,13 @@ Public Class CTwitter
 
         msg = "Start CTwitter.WriteRegAccessTokens"
 
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         My.Computer.Registry.SetValue(mstrAuthRegKey, "AccessToken", mstrAccessToken)
         My.Computer.Registry.SetValue(mstrAuthRegKey, "OAuthToken", mstrOAuthToken)
 
         msg = "Finish CTwitter.WriteRegAccessTokens"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
     End Sub
 
@@ -257,7 +257,7 @@ Public Class CTwitter
 
         Dim msg As String
         msg = "Start CTwitter.ReadRegAccessTokens"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         ' Registry.GetValue returns the "" default when the value name is missing. It returns
         ' Nothing when the key itself doesn't exist, so these fields can end up as Nothing.
@@ -265,7 +265,7 @@ Public Class CTwitter
         mstrOAuthToken = My.Computer.Registry.GetValue(mstrAuthRegKey, "OAuthToken", "")
 
         msg = "Finish CTwitter.ReadRegAccessTokens"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
     End Sub
 
@@ -277,7 +277,7 @@ Public Class CTwitter
         Dim msg As String
 
         msg = "Start CTwitter.GetImage (" & MediaURL & ")"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         Dim SupportedFiles As New List(Of String)
 
@@ -301,7 +301,7 @@ Public Class CTwitter
         If Not bOK Then
 
             msg = "Finish CTwitter.GetImage (Unsupported file extension)"
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
             Return ""
 
         End If
@@ -314,18 +314,18 @@ Public Class CTwitter
         Try
 
             msg = "Downloading to " & sTempFileName
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             wc.DownloadFile(MediaURL, sTempFileName)
 
             msg = "Downloaded OK"
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             Dim NewFileName As String = My.Computer.FileSystem.GetFileInfo(sTempFileName).Name
-            ' This swaps the last four characters of the temp name for the last four of the URL.
-            ' For example, "tmp1A2B.tmp" with ".../x.png" becomes "tmp1A2B.png".
+            ' This swaps the temp name's ".tmp" for the URL's extension. For example, "tmp1A2B.tmp"
+            ' with ".../x.png" becomes "tmp1A2B.png", and with ".../x.jpeg" "tmp1A2B.jpeg".
             NewFileName = Left(NewFileName, NewFileName.Length - 4)
-            NewFileName = NewFileName & Right(MediaURL, 4)
+            NewFileName = NewFileName & IO.Path.GetExtension(MediaURL)
 
             My.Computer.FileSystem.RenameFile(sTempFileName, NewFileName)
             ' After the rename, sTempFileName still holds the old path. Only its directory is used
@@ -344,14 +344,14 @@ Public Class CTwitter
             msLastError.Append(ex.Message)
 
             msg = "Error downloading file : " & ex.Message
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             sLocalPath = ""
 
         End Try
 
         msg = "Finish CTwitter.GetImage with " & sLocalPath
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
         Return sLocalPath
 
@@ -363,7 +363,7 @@ Public Class CTwitter
 
         Dim msg As String
         msg = "Start CTwitter.Authorise"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         ' The tokens are cleared before CreateAuthoriser copies them into new credentials, so the
         ' new authoriser starts with no stored tokens.
@@ -378,7 +378,7 @@ Public Class CTwitter
         If Not mTwitterAuthoriser.IsAuthorized Then
 
             msg = "Authorising..."
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
             Try
 
@@ -390,10 +390,10 @@ Public Class CTwitter
                 msLastError.Append(ex.Message)
 
                 msg = "Authorisation error : " & ex.Message
-                BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
                 msg = "Finish CTwitter.Authorise"
-                BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
                 ' On failure it returns before the registry write, so stored tokens are left as
                 ' they were.
                 Return False
@@ -403,7 +403,7 @@ Public Class CTwitter
         End If
 
         msg = "Authorised"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
         ' This also runs when stored tokens already authorised the session, so every successful
         ' call rewrites the registry.
@@ -411,12 +411,12 @@ Public Class CTwitter
         mstrOAuthToken = mTwitterAuthoriser.Credentials.OAuthToken
 
         msg = "Saving reg tokens"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
         WriteRegAccessTokens()
 
         msg = "Finish CTwitter.Authorise"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
         Return mTwitterAuthoriser.IsAuthorized
 
     End Function
@@ -445,7 +445,7 @@ Public Class CTwitter
         Dim msg As String
 
         msg = "Start CTwitter.Initialise"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
         ' Only Initialise clears LastError on entry. Successful calls elsewhere leave the previous
         ' message in place.
         msLastError.Clear()
@@ -466,14 +466,14 @@ Public Class CTwitter
         Catch ex As Exception
 
             msg = "Error : " & ex.Message
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
             msLastError.Append(ex.Message)
             Initialise = False
 
         End Try
 
         msg = "Finish CTwitter.Initialise"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
     End Function
 
@@ -482,7 +482,7 @@ Public Class CTwitter
         Dim msg As String
 
         msg = "Start CTwitter.CreateAuthoriser"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
 
         'do the Twitter authentication stuff here and get it out of the way!
 
@@ -491,7 +491,7 @@ Public Class CTwitter
         mTwitterAuthoriser.UseCompression = True
 
         msg = "Setting credentials"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
         Dim credentials = New InMemoryCredentials()
 
@@ -515,7 +515,7 @@ Public Class CTwitter
             Sub(pagelink)
 
                 Dim strMsg As String = "Start GoToTwitterAuthorization"
-                BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Indent)
+                ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Indent)
 
                 'use whatever code or mechanism you like to go to the twitter 
                 'authorization page and return when the user has authorized your app
@@ -526,7 +526,7 @@ Public Class CTwitter
                 mfrmBrowser.ShowDialog()
 
                 strMsg = "Finish GoToTwitterAuthorization"
-                BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
 
             End Sub
 
@@ -534,7 +534,7 @@ Public Class CTwitter
             Function()
 
                 Dim strMsg As String = "Start GetPin"
-                BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Indent)
+                ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Indent)
 
                 'use whatever code or mechanism you like to present a 
                 'PIN entry form to the user and return the user-entered value
@@ -543,23 +543,23 @@ Public Class CTwitter
                     ' A cancelled browser or a missing form yields an empty PIN.
                     If mfrmBrowser.Cancelled Then
                         strMsg = "Finish GetPin - Browser Cancelled"
-                        BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                        ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
                         Return ""
                     Else
                         strMsg = "Finish GetPin - OK"
-                        BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                        ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
                         Return mfrmBrowser.txtPIN.Text
                     End If
                 Else
                     strMsg = "Finish GetPin - No Browser"
-                    BRDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                    ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
                     Return ""
                 End If
 
             End Function
 
         msg = "Finish CTwitter.CreateAuthoriser"
-        BRDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
 
     End Sub
 
@@ -610,7 +610,7 @@ Public Class CTwitter
             mstrAuthRegKey = "HKEY_CURRENT_USER\Software\PrinoVik\Utils\Tweeter\" & value
 
             Dim msg As String = "Set AuthRegKey - " & mstrAuthRegKey
-            BRDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
         End Set
     End Property

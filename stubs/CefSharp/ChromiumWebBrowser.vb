@@ -27,7 +27,7 @@ Namespace WinForms
 
         Private Const C_MAX_REDIRECTS As Integer = 20
 
-        Private ReadOnly _Page As New TextBox With {.Multiline = True, .ReadOnly = True, .Dock = DockStyle.Fill, .ScrollBars = ScrollBars.Vertical}
+        Private ReadOnly _Page As New TextBox With {.Multiline = True, .ReadOnly = True, .ScrollBars = ScrollBars.Vertical}
 
         Public Event FrameLoadStart As EventHandler(Of FrameLoadStartEventArgs)
 
@@ -64,6 +64,11 @@ Namespace WinForms
             Catch ex As WebException
                 ShowPage(ex.Message)
             End Try
+        End Sub
+
+        Protected Overrides Sub OnSizeChanged(e As EventArgs)
+            MyBase.OnSizeChanged(e)
+            _Page.Bounds = ClientRectangle
         End Sub
 
         Public Function GetBrowser() As IBrowser
