@@ -41,14 +41,6 @@ Public Class FacebookPosterTests
         Return poster
     End Function
 
-    Private Function Picture(name As String, width As Integer, height As Integer, format As Drawing.Imaging.ImageFormat) As String
-        Dim file As String = Path.Combine(_Server.Folder, Guid.NewGuid.ToString("N") & name)
-        Using image As New Drawing.Bitmap(width, height)
-            image.Save(file, format)
-        End Using
-        Return file
-    End Function
-
     <Fact>
     Public Sub PageTokenIsValidOnlyForAKnownUnexpiredPage()
         StorePage(1, "1001", "t1", Date.UtcNow.AddDays(5))
@@ -98,10 +90,10 @@ Public Class FacebookPosterTests
         Dim poster As FacebookPoster = SignedIn()
         Dim start As Integer = _Server.Count
 
-        Assert.True(poster.Post("Jpeg", Picture(".JPG", 1200, 900, Drawing.Imaging.ImageFormat.Jpeg), 1002))
-        Assert.True(poster.Post("Png", Picture(".png", 500, 1500, Drawing.Imaging.ImageFormat.Png), 1002))
-        Assert.True(poster.Post("Gif", Picture(".gif", 300, 200, Drawing.Imaging.ImageFormat.Gif), 0))
-        Assert.False(poster.Post("Tiff", Picture(".tif", 30, 20, Drawing.Imaging.ImageFormat.Tiff), 0))
+        Assert.True(poster.Post("Jpeg", _Server.Picture(".JPG", 1200, 900, Drawing.Imaging.ImageFormat.Jpeg), 1002))
+        Assert.True(poster.Post("Png", _Server.Picture(".png", 500, 1500, Drawing.Imaging.ImageFormat.Png), 1002))
+        Assert.True(poster.Post("Gif", _Server.Picture(".gif", 300, 200, Drawing.Imaging.ImageFormat.Gif), 0))
+        Assert.False(poster.Post("Tiff", _Server.Picture(".tif", 30, 20, Drawing.Imaging.ImageFormat.Tiff), 0))
 
         Dim photos = _Server.Printed(start).Where(Function(line) line.Contains("photo to")).ToList
         Assert.Equal(3, photos.Count)

@@ -14,14 +14,6 @@ Public Class RenreBexJobTests
         Return _Server.Printed(start).Where(Function(line) line.Contains(" to ")).ToList
     End Function
 
-    Private Function Image(name As String, width As Integer, height As Integer) As String
-        Dim file As String = Path.Combine(_Server.Folder, Guid.NewGuid.ToString("N") & name)
-        Using picture As New Drawing.Bitmap(width, height)
-            picture.Save(file, If(name.EndsWith(".bmp"), Drawing.Imaging.ImageFormat.Bmp, Drawing.Imaging.ImageFormat.Png))
-        End Using
-        Return file
-    End Function
-
     <Theory>
     <InlineData("/APPAUTHREF=a", "App Closing: Either a message or a valid image path must be specified.")>
     <InlineData("/IMAGE=BIG /APPAUTHREF=a", "App Closing: An image posted to Facebook must be less than 10Mb in size.")>
@@ -93,7 +85,7 @@ Public Class RenreBexJobTests
     Public Sub EditWindowPreselectsTheLastPageAndReportsAFailedPost()
         Dim home As String = _Server.NewHome
         _Server.Run(C_DRIVER, "/PAGE=1002 /MESSAGE=First /APPAUTHREF=a /POSTIMMEDIATELY /SILENT", home, "frmFacebookBrowser:continue")
-        Dim picture As String = Image(".dat", 20, 20)
+        Dim picture As String = _Server.Picture(".dat", 20, 20, Drawing.Imaging.ImageFormat.Png)
         Dim start As Integer = _Server.Count
 
         Dim output = _Server.Run(C_DRIVER, $"/PAGE=777 /MESSAGE=Second /IMAGE={picture} /APPAUTHREF=a", home, "frmFacebookBrowser:continue|frmEdit:show|frmEdit:post|msg:close")
@@ -115,7 +107,7 @@ Public Class RenreBexJobTests
 
     <Fact>
     Public Sub BitmapIsScaledAndSentAsJpegThenDeleted()
-        Dim picture As String = Image(".bmp", 2000, 1000)
+        Dim picture As String = _Server.Picture(".bmp", 2000, 1000, Drawing.Imaging.ImageFormat.Bmp)
         Dim start As Integer = _Server.Count
 
         _Server.Run(C_DRIVER, $"/WALL /MESSAGE=Caption /IMAGE={picture} /DELETEIMAGE /APPAUTHREF=a /POSTIMMEDIATELY /SILENT", _Server.NewHome, "frmFacebookBrowser:continue")

@@ -17,9 +17,7 @@ Public Class ServerFixture
         Directory.CreateDirectory(Path.Combine(Folder, "machine/LocalMachine/software/prinovik"))
         File.WriteAllText(Path.Combine(Folder, "machine/LocalMachine/software/prinovik/values.xml"),
                           $"<values><value name=""DebugPath"" type=""string"">{Path.Combine(Folder, "logs")}</value></values>")
-        Using photo As New Drawing.Bitmap(40, 30)
-            photo.Save(Path.Combine(Folder, "p1.png"), Drawing.Imaging.ImageFormat.Png)
-        End Using
+        File.Move(Picture(".png", 40, 30, Drawing.Imaging.ImageFormat.Png), Path.Combine(Folder, "p1.png"))
         File.WriteAllText(Path.Combine(Folder, "data.json"), "{""facebook"": {""pages"": [{""id"": ""1001"", ""name"": ""Station Page""}, {""id"": ""1002"", ""name"": ""Late Show""}]},
  ""twitter"": {""screen_name"": ""station"", ""statuses"": [{""id"": 100, ""created_at"": ""2026-12-01T10:00:00Z"", ""screen_name"": ""station"", ""text"": ""Old news""},
   {""id"": 101, ""created_at"": ""2026-12-02T10:00:00Z"", ""screen_name"": ""station"", ""text"": ""With photo"", ""photo"": ""p1.png""}, {""id"": 102, ""created_at"": ""2026-12-03T10:00:00Z"", ""screen_name"": ""other"", ""text"": ""Not ours""}]}}")
@@ -76,6 +74,17 @@ Public Class ServerFixture
     Public Function LastLog(appName As String) As String
         Dim text As String = File.ReadAllText(Path.Combine(Folder, "logs", $"{appName}.{Date.Now:yyyyMMdd}.log"))
         Return text.Substring(text.LastIndexOf("App Started"))
+    End Function
+
+    ''' <summary>
+    ''' A new blank picture file in the folder, with the name's ending, in the given format.
+    ''' </summary>
+    Public Function Picture(ending As String, width As Integer, height As Integer, format As Drawing.Imaging.ImageFormat) As String
+        Dim file As String = Path.Combine(Folder, Guid.NewGuid.ToString("N") & ending)
+        Using image As New Drawing.Bitmap(width, height)
+            image.Save(file, format)
+        End Using
+        Return file
     End Function
 
     Public Function NewHome() As String
