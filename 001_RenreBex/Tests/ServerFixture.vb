@@ -62,9 +62,10 @@ Public Class ServerFixture
     Public Function Run(exe As String, args As String, home As String, Optional steps As String = "") As String
         Using program As Process = Process.Start(Info(exe, args, home, steps))
             Dim output = program.StandardOutput.ReadToEndAsync
+            Dim errors = program.StandardError.ReadToEndAsync
             If Not program.WaitForExit(90000) Then program.Kill()
             Thread.Sleep(200)
-            Return output.Result
+            Return output.Result & errors.Result
         End Using
     End Function
 
@@ -95,7 +96,7 @@ Public Class ServerFixture
 
     Private Function Info(exe As String, args As String, home As String, steps As String) As ProcessStartInfo
         Dim start As New ProcessStartInfo("mono", $"""{Path.Combine(AppDomain.CurrentDomain.BaseDirectory, exe)}"" {args}") With {
-            .UseShellExecute = False, .RedirectStandardOutput = True, .WorkingDirectory = Folder}
+            .UseShellExecute = False, .RedirectStandardOutput = True, .RedirectStandardError = True, .WorkingDirectory = Folder}
         start.EnvironmentVariables("MONO_IOMAP") = "all"
         start.EnvironmentVariables("STUBS_URL") = Url
         start.EnvironmentVariables("HOME") = home

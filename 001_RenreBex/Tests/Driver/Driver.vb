@@ -34,7 +34,11 @@ Module Driver
         For tries As Integer = 1 To 600
             Try
                 For Each form As Form In Application.OpenForms.Cast(Of Form).ToList
-                    If form.Visible AndAlso (form.Name = formName OrElse (formName = "msg" AndAlso form.GetType.Name = "MessageBoxForm")) Then Return form
+                    If form.Visible AndAlso (form.Name = formName OrElse (formName = "msg" AndAlso form.GetType.Name = "MessageBoxForm")) Then
+                        ' Mono marks a window visible before its Load event has run.
+                        Thread.Sleep(500)
+                        Return form
+                    End If
                 Next
             Catch ex As InvalidOperationException
             End Try
