@@ -3,7 +3,6 @@
 ' STUBS_URL, see StubsUrl.vb): GET with the token, POST as a form, or as multipart when a
 ' FacebookMediaStream is among the parameters. The answer is a JSON object; a Graph error answer
 ' becomes an exception carrying the error's message.
-Imports Newtonsoft.Json
 Imports Newtonsoft.Json.Linq
 
 Public Class FacebookClient
@@ -26,7 +25,7 @@ Public Class FacebookClient
 
     Public Function [Get](Of T)(path As String) As T
         Dim request As HttpWebRequest = CreateRequest(path, Not String.IsNullOrEmpty(_AccessToken))
-        Return JsonConvert.DeserializeObject(Of T)(ReadAnswer(request))
+        Return ReadAnswer(request).ToObject(Of T)
     End Function
 
     Public Function Post(path As String, parameters As Object) As Object
@@ -60,7 +59,7 @@ Public Class FacebookClient
         Using upload As Stream = request.GetRequestStream
             body.WriteTo(upload)
         End Using
-        Return JsonConvert.DeserializeObject(Of Object)(ReadAnswer(request))
+        Return ReadAnswer(request)
     End Function
 
     Private Function CreateRequest(path As String, withToken As Boolean) As HttpWebRequest
@@ -77,7 +76,7 @@ Public Class FacebookClient
     ''' <summary>
     ''' Reads the answer's JSON; an error answer (HTTP error or an "error" object) is thrown.
     ''' </summary>
-    Private Shared Function ReadAnswer(request As HttpWebRequest) As String
+    Private Shared Function ReadAnswer(request As HttpWebRequest) As JToken
         Dim text As String
         Try
             Using response As WebResponse = request.GetResponse, reader As New StreamReader(response.GetResponseStream)
@@ -92,7 +91,7 @@ Public Class FacebookClient
         If answer.Type = JTokenType.Object AndAlso answer("error") IsNot Nothing Then
             Throw New Exception(CStr(answer("error")("message")))
         End If
-        Return text
+        Return answer
     End Function
 
 End Class
