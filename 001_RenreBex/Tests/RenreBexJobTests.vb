@@ -97,6 +97,17 @@ Public Class RenreBexJobTests
     End Sub
 
     <Fact>
+    Public Sub ImageWithTheTextClearedIsPostedAsAPhoto()
+        Dim picture As String = _Server.Picture(".png", 40, 30, Drawing.Imaging.ImageFormat.Png)
+        Dim start As Integer = _Server.Count
+
+        Dim output = _Server.Run(C_DRIVER, $"/PAGE=1001 /MESSAGE=Tonight /IMAGE={picture} /APPAUTHREF=a", _Server.NewHome, "frmFacebookBrowser:continue|frmEdit:text=|frmEdit:post")
+
+        Assert.Matches("^FACEBOOK photo to 1001: caption="""" .* size=40x30 type=image/png$", Posts(start).Single)
+        Assert.Contains("STATUS Complete (OK).", output)
+    End Sub
+
+    <Fact>
     Public Sub ClosingTheEditWindowPostsNothing()
         Dim start As Integer = _Server.Count
 

@@ -239,8 +239,8 @@ Public Class FacebookPoster
     End Property
 
     ''' <summary>
-    ''' Message is required. An existing image file makes this a photo upload with Message as
-    ''' caption; otherwise it is a feed post. A PageID with no stored page falls back to the user
+    ''' A message or an existing image file is required. An image makes this a photo upload with
+    ''' Message (which may be empty) as caption; otherwise it is a feed post. A PageID with no stored page falls back to the user
     ''' token. LastError is set only when the request itself fails.
     ''' </summary>
     Public Function Post(Optional ByRef Message As String = "",
@@ -249,8 +249,8 @@ Public Class FacebookPoster
 
         Dim msg As String
         ___PSDebug.EnterMethod()
-        If String.IsNullOrEmpty(Message) Then
-            msg = "Message is empty"
+        If String.IsNullOrEmpty(Message) AndAlso Not System.IO.File.Exists(LocalImagePath) Then
+            msg = "Message and image are empty"
             ___PSDebug.ExitMethod(msg)
             Return False
         End If
