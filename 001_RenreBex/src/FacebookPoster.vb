@@ -240,8 +240,9 @@ Public Class FacebookPoster
 
     ''' <summary>
     ''' A message or an existing image file is required. An image makes this a photo upload with
-    ''' Message (which may be empty) as caption; otherwise it is a feed post. A PageID with no stored page falls back to the user
-    ''' token. LastError is set only when the request itself fails.
+    ''' Message (which may be empty) as caption; otherwise it is a feed post. A PageID with no
+    ''' stored page falls back to the user token. LastError is set only when the request itself
+    ''' fails.
     ''' </summary>
     Public Function Post(Optional ByRef Message As String = "",
                          Optional ByRef LocalImagePath As String = "",
