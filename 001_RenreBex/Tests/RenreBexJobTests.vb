@@ -41,6 +41,7 @@ Public Class RenreBexJobTests
         Assert.Matches("\n[^\n]* 0001 Enter FacebookPoster.Initialise [^\n]*\n[^\n]* 0001     Enter FacebookPoster.ReadRegistryTokens", log)
         Assert.Empty(_Server.Printed(start))
         Assert.Contains("STATUS Initialising...", output)
+        Assert.Contains("LOG " & Path.Combine(_Server.Folder, "logs") & "\" & vbLf, output)
     End Sub
 
     <Fact>

@@ -101,12 +101,13 @@ Class ___PSDebug
 
     ''' <summary>
     '''  File path : Datatype: STRING.  Gets the path at which the
-    '''  log file can be found or is stored.  This is determined
-    '''  when the log is being initialised.
+    '''  log file can be found or is stored, ending in a \.  This is
+    '''  determined when the log is being initialised.
     ''' </summary>
     Public Shared ReadOnly Property DebugPath() As String
         Get
-            Return Path.Combine(_FilePath.ToString, Path.DirectorySeparatorChar)
+            ' _FilePath is the folder plus the assembly name, so the folder ends at its last \.
+            Return _FilePath.ToString.Substring(0, _FilePath.ToString.LastIndexOf("\") + 1)
         End Get
     End Property
 

@@ -13,6 +13,7 @@ Module Driver
         modMain.Main()
         Dim status = CType(GetType(modMain).GetField("mfrmFacebook", BindingFlags.NonPublic Or BindingFlags.Static).GetValue(Nothing), frmFacebook)
         Console.WriteLine("STATUS " & If(status Is Nothing, "", status.lblInfo.Text))
+        Console.WriteLine("LOG " & ___PSDebug.DebugPath)
     End Sub
 
     Private Sub Play(steps As Object)
