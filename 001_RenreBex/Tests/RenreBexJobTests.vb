@@ -75,7 +75,7 @@ Public Class RenreBexJobTests
         Dim output = _Server.Run(C_DRIVER, "/PAGE=1001 /MESSAGE=Tonight /APPAUTHREF=a", _Server.NewHome,
                                  "frmFacebookBrowser:continue|frmEdit:show|frmEdit:text= |frmEdit:post|msg:close|frmEdit:text=Live at 8|frmEdit:page=|frmEdit:post|msg:close|frmEdit:page=1002|frmEdit:post")
 
-        Assert.Contains("EDIT text=Tonight image=False wall=False page=1001 pages=2 pageEnabled=True", output)
+        Assert.Matches("EDIT text=Tonight image=False wall=False page=1001 pages=2 pageEnabled=True titleInk=[1-9]", output)
         Assert.Contains("MSG Please enter some text to post.", output)
         Assert.Contains("MSG Please select a page to post to.", output)
         Assert.Equal({"FACEBOOK feed to 1002: message=""Live at 8"""}, Posts(start))

@@ -131,7 +131,7 @@ Partial Class frmEdit
         Me.Label5.AutoSize = True
         Me.Label5.BackColor = System.Drawing.Color.Transparent
         Me.Label5.Font = New System.Drawing.Font("Tahoma", 14.25!, System.Drawing.FontStyle.Bold, System.Drawing.GraphicsUnit.Point, CType(0, Byte))
-        Me.Label5.ForeColor = System.Drawing.Color.FromArgb(CType(CType(0, Byte), Integer), CType(CType(59, Byte), Integer), CType(CType(91, Byte), Integer), CType(CType(153, Byte), Integer))
+        Me.Label5.ForeColor = System.Drawing.Color.FromArgb(CType(CType(59, Byte), Integer), CType(CType(91, Byte), Integer), CType(CType(153, Byte), Integer))
         Me.Label5.Location = New System.Drawing.Point(72, 23)
         Me.Label5.Name = "Label5"
         Me.Label5.Size = New System.Drawing.Size(174, 23)

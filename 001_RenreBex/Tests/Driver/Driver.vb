@@ -60,7 +60,11 @@ Module Driver
                 Dim edit = CType(form, frmEdit)
                 Select Case action
                     Case "show"
-                        Console.WriteLine($"EDIT text={edit.rtfText.Text.Replace(vbLf, "\n")} image={edit.HasImage} wall={edit.optWall.Checked} page={edit.cboPages.SelectedValue} pages={edit.cboPages.Items.Count} pageEnabled={edit.optPage.Enabled}")
+                        ' titleInk: the banner title's pixels drawn opaque in its text colour.
+                        Dim title As New Drawing.Bitmap(edit.Label5.Width, edit.Label5.Height)
+                        edit.Label5.DrawToBitmap(title, New Drawing.Rectangle(Drawing.Point.Empty, title.Size))
+                        Dim ink As Integer = Enumerable.Range(0, title.Width * title.Height).Count(Function(i) title.GetPixel(i Mod title.Width, i \ title.Width).ToArgb = Drawing.Color.FromArgb(255, edit.Label5.ForeColor).ToArgb)
+                        Console.WriteLine($"EDIT text={edit.rtfText.Text.Replace(vbLf, "\n")} image={edit.HasImage} wall={edit.optWall.Checked} page={edit.cboPages.SelectedValue} pages={edit.cboPages.Items.Count} pageEnabled={edit.optPage.Enabled} titleInk={ink}")
                     Case "text"
                         edit.rtfText.Text = value
                     Case "wall"
