@@ -103,6 +103,17 @@ Public Class FacebookPosterTests
     End Sub
 
     <Fact>
+    Public Sub SignInWindowShownBeforeItsLoadCanBeClosed()
+        Using signIn As New frmFacebookBrowser
+            AddHandler signIn.Shown, Sub() signIn.Close()
+
+            signIn.ShowForm()
+
+            Assert.True(signIn.Cancelled)
+        End Using
+    End Sub
+
+    <Fact>
     Public Sub CloseStoresWhatTheNextInitialiseReads()
         Dim poster As FacebookPoster = SignedIn()
         Assert.True(poster.Post("Remember me", "", 1002))

@@ -63,7 +63,8 @@ Public Class frmFacebookBrowser
 
     Public Sub ShowForm()
         If Not Me.InvokeRequired Then
-            If Me._browser.InvokeRequired Then
+            ' Before Load the browser control does not exist yet, so the form is shown as a dialog.
+            If Me._browser IsNot Nothing AndAlso Me._browser.InvokeRequired Then
                 Dim del As New MethodInvoker(AddressOf Me._browser.Show)
                 del.Invoke()
             Else
