@@ -391,7 +391,10 @@ Public Class FacebookPoster
                 msgStr = "Scaling image to " & Int(newImage.Width * usedRatio) & "x" & Int(newImage.Height * usedRatio)
                 ___PSDebug.Append(msgStr)
                 ' The abort callback is required by the GetThumbnailImage signature.
+                Dim fullImage As Image = newImage
                 newImage = newImage.GetThumbnailImage(CInt(newImage.Width * usedRatio), CInt(newImage.Height * usedRatio), AddressOf ThumbAbort, IntPtr.Zero)
+                ' Releases the source file and the full-size bitmap.
+                fullImage.Dispose()
 
             End If
 
@@ -411,11 +414,14 @@ Public Class FacebookPoster
             ___PSDebug.Append(msgStr)
 
             Media.FileName = Path.GetFileName(LocalImagePath)
-            Media.SetValue(File.OpenRead(ConvertedFile))
+            ' Read into memory so no handle stays open on the temp file, which the next upload of
+            ' this extension overwrites and Close deletes.
+            Media.SetValue(New MemoryStream(File.ReadAllBytes(ConvertedFile)))
             params.Add("source", Media)
             ' These are the dimensions after any scaling.
             params.Add("width", newImage.Width)
             params.Add("height", newImage.Height)
+            newImage.Dispose()
 
         End If
         msgStr = "Finish " & System.Reflection.MethodBase.GetCurrentMethod().Name
