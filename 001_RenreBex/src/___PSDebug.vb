@@ -391,13 +391,16 @@ Class ___PSDebug
 
                     ' This check keeps the level from going below zero when outdents outnumber
                     ' indents.
-                    If Interlocked.Read(_IndentLevel) > 0 Then
+                    Dim lnLevel As Integer
 
-                        'Explicitly reduce the indent level in a thread safe way, if possible
+                    Do
+
+                        'Explicitly reduce the indent level in a thread safe way: the decrement
+                        'only happens if no other thread changed the level since it was read
                         '
-                        Interlocked.Decrement(_IndentLevel)
+                        lnLevel = _IndentLevel
 
-                    End If
+                    Loop While lnLevel > 0 AndAlso Interlocked.CompareExchange(_IndentLevel, lnLevel - 1, lnLevel) <> lnLevel
 
                 Case DebugIndent.ResetIndent
 

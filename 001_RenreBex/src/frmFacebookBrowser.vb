@@ -52,6 +52,8 @@ Public Class frmFacebookBrowser
             lblAuthRequired.Visible = False
             cmdContinueFB.Visible = False
             lblClose.Visible = True
+            ' The continue button stopped the countdown, so it starts again to close the window.
+            _closeTimer.Start()
             Exit Sub
         End If
         ___PSDebug.ExitMethod()

@@ -65,6 +65,7 @@ Module modMain
             ElseIf lstrCommandLine.ToUpper = "/WALL" Then
 
                 mbPostToWall = True
+                mPostToPageID = 0
 
             ElseIf lstrCommandLine.ToUpper.StartsWith("/PAGE=") Then
 
@@ -250,8 +251,8 @@ Module modMain
 
         End If
 
-        ' This path passes mPostToPageID even in wall mode. After /WALL alone it is 0, the same
-        ' value the wall call below sends by default.
+        ' In wall mode mPostToPageID is 0, as /WALL clears it: the same value the wall call below
+        ' sends by default.
         If mbPostImmediately Then
 
             'Just post straight immediately with no further
