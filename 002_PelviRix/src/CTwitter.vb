@@ -59,7 +59,7 @@ Public Class CTwitter
             mTwitterContext.UpdateStatus(strTweet)
 
             msg = "Tweet posted"
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
             PostTweet = True
 
         Catch ex As Exception
@@ -346,6 +346,8 @@ Public Class CTwitter
             msg = "Error downloading file : " & ex.Message
             ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
 
+            ' Removes the temp file GetTempFileName created. Delete does nothing if it is gone.
+            IO.File.Delete(sTempFileName)
             sLocalPath = ""
 
         End Try
