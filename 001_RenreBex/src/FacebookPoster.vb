@@ -179,13 +179,13 @@ Public Class FacebookPoster
 
         ___PSDebug.EnterMethod()
         Try
-            Dim selectedPages As IJEnumerable(Of JToken) = JObject.Parse((New FacebookClient(UserAccessToken).Get(Of Object)($"/me/accounts?app_secret={ConsumerSecret}")).ToString).Children
-            For Each prop As JProperty In selectedPages
+            Dim accountsResponse As IJEnumerable(Of JToken) = JObject.Parse((New FacebookClient(UserAccessToken).Get(Of Object)($"/me/accounts?app_secret={ConsumerSecret}")).ToString).Children
+            For Each prop As JProperty In accountsResponse
                 Select Case prop.Name
                 Case "data"
-                    Dim l As [IEnumerable](Of JToken) = prop.Value.Children
-                    Dim foundTokens As New List(Of String)
-                    For Each jitem As JToken In l
+                    Dim pageItems As IEnumerable(Of JToken) = prop.Value.Children
+                    Dim foundPageIds As New List(Of String)
+                    For Each jitem As JToken In pageItems
                         Dim newDesc As New FacebookPageDescriptor
                         ' The ID goes through Decimal so stored IDs are numeric text, matching the
                         ' numeric PageID comparisons in Post and HasValidPageToken.
@@ -195,8 +195,8 @@ Public Class FacebookPoster
                         ' New pages are given an assumed 60-day expiry, not a value from the
                         ' response.
                         newDesc.ExpiryDateUtc = Now.AddDays(60).ToUniversalTime
-                        foundTokens.Add(newDesc.PageId)
-                        Dim newToken As Boolean = True
+                        foundPageIds.Add(newDesc.PageId)
+                        Dim isNewPage As Boolean = True
                         For tokNo = 0 To _UserPages.Count - 1
                             If _UserPages(tokNo).PageId = newDesc.PageId Then
                                 _UserPages.Item(tokNo).AccessToken = newDesc.AccessToken
@@ -205,10 +205,10 @@ Public Class FacebookPoster
                                 If _UserPages.Item(tokNo).ExpiryDateUtc.ToLocalTime < Now Then
                                     _UserPages.Item(tokNo).ExpiryDateUtc = newDesc.ExpiryDateUtc
                                 End If
-                                newToken = False
+                                isNewPage = False
                             End If
                         Next
-                        If newToken Then
+                        If isNewPage Then
                             _UserPages.Add(newDesc)
                         End If
                     Next
@@ -216,7 +216,7 @@ Public Class FacebookPoster
                     For pageNo = _UserPages.Count - 1 To 0 Step -1
                         ' Walking from the end keeps RemoveAt from shifting entries not yet
                         ' checked. Removal only runs when the response has a "data" property.
-                        If Not foundTokens.Contains(_UserPages.Item(pageNo).PageId) Then _UserPages.RemoveAt(pageNo)
+                        If Not foundPageIds.Contains(_UserPages.Item(pageNo).PageId) Then _UserPages.RemoveAt(pageNo)
                     Next
                 End Select
             Next
@@ -260,18 +260,18 @@ Public Class FacebookPoster
         Dim useToken As String = UserAccessToken
 
         ' Stays at Date.MinValue when the user token is used.
-        Dim tokenStart As Date
+        Dim tokenExpiry As Date
         If PageID > 0 Then
             For Each pageDesc As FacebookPageDescriptor In _UserPages
                 If pageDesc.PageId = PageID Then
                     useToken = pageDesc.AccessToken
-                    tokenStart = pageDesc.ExpiryDateUtc.ToLocalTime
+                    tokenExpiry = pageDesc.ExpiryDateUtc.ToLocalTime
                     Exit For
                 End If
             Next
         End If
 
-        msg = $"Using Access token expire at {tokenStart}"
+        msg = $"Using Access token expire at {tokenExpiry}"
         ___PSDebug.Append(msg)
 
         Try

@@ -22,7 +22,7 @@ Public Class frmEdit
     Private Sub rtfText_TextChanged(sender As Object, e As System.EventArgs) Handles rtfText.TextChanged
     End Sub
 
-    Private Sub frmMain_Load(sender As Object, e As EventArgs) _
+    Private Sub frmEdit_Load(sender As Object, e As EventArgs) _
      Handles MyBase.Load
         ' Enable Double Buffering
         Me.SetStyle( _

@@ -127,7 +127,7 @@ Public Class frmFacebookBrowser
 
     End Sub
 
-    Private Sub frmBrowser_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Resize
+    Private Sub frmFacebookBrowser_Resize(ByVal sender As Object, ByVal e As EventArgs) Handles Me.Resize
         lblInfo.Left = (Me.Width - Me.lblInfo.Width) / 2
         lblInfo.Top = (Me.Height - Me.lblInfo.Height) / 2
         cmdContinueFB.Left = (Me.Width - Me.cmdContinueFB.Width) / 2
