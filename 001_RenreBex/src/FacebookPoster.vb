@@ -160,7 +160,7 @@ Public Class FacebookPoster
                 Case "expires_in"
                     expiryFound = True
                     ' For example, expires_in 3600 gives UtcNow plus one hour.
-                    _UserTokenExpiryDateUtc = Date.UtcNow.AddSeconds(Val(prop.Value.Value(Of Decimal)))
+                    _UserTokenExpiryDateUtc = Date.UtcNow.AddSeconds(prop.Value.Value(Of Double))
             End Select
 
         Next

@@ -90,7 +90,7 @@ Class ___PSDebug
     ''' "C:\DebugFiles\MyApp". Append adds the rest of the file name.
     ''' </summary>
     Private Shared _FilePath As New StringBuilder("")
-    Private Shared _IndentLevel As New Integer
+    Private Shared _IndentLevel As Integer
     Private Shared _DebugEnabled As Boolean = False
     Private Shared _CustomFilePart As String
 
@@ -254,31 +254,23 @@ Class ___PSDebug
         If _DebugEnabled Then
 
             Dim lstrAssemblyName As String = ""
-            Dim lsbFilePath = _FilePath
 
-            If lstrAssemblyName = "" Then
+            Try
+
+                ' If both lookups fail, the name stays empty and the file name starts with the
+                ' dot that Append adds.
+                lstrAssemblyName = New Microsoft.VisualBasic.ApplicationServices.ApplicationBase().Info.AssemblyName
+
+            Catch ex As Exception
 
                 Try
-
-                    ' If both lookups fail, the name stays empty and the file name starts with the
-                    ' dot that Append adds.
-                    Dim appBase = New Microsoft.VisualBasic.ApplicationServices.ApplicationBase()
-                    lstrAssemblyName = appBase.Info.AssemblyName
-
-                Catch ex As Exception
-
-                    Try
-                        lstrAssemblyName = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
-                    Catch exInner As Exception
-                    End Try
-
+                    lstrAssemblyName = System.Reflection.Assembly.GetExecutingAssembly.GetName.Name
+                Catch exInner As Exception
                 End Try
 
-            End If
+            End Try
 
-            ' lsbFilePath refers to the same StringBuilder as _FilePath, so this appends the
-            ' assembly name to _FilePath itself.
-            lsbFilePath.Append(lstrAssemblyName)
+            _FilePath.Append(lstrAssemblyName)
 
             ' Created only when logging is on. Append returns before its SyncLock whenever logging
             ' is off, so the lock is never Nothing there.
@@ -380,7 +372,6 @@ Class ___PSDebug
 
             Dim p As Process = Process.GetCurrentProcess()
             Dim wsbLine As StringBuilder
-            Dim lnTemp As Long
 
             ' Outdent and reset apply before the line is written, and Indent after it. A start
             ' line and its matching finish line therefore share the outer level, and everything
@@ -408,21 +399,7 @@ Class ___PSDebug
                     '
                     Interlocked.Exchange(_IndentLevel, 0)
 
-                Case DebugIndent.None
-
-                    Exit Select
-
-                Case DebugIndent.Indent
-
-                    Exit Select
-
-                Case Else
-
-                    Exit Select
-
             End Select
-
-            Dim dt = Now
 
             wsbLine = New StringBuilder(Now.ToString("HH:mm:ss.fff"))
 
@@ -434,19 +411,15 @@ Class ___PSDebug
                 'Add thread, RAM and Handle details in the logged text
                 '
                 .Append(" ")
-                lnTemp = p.WorkingSet64
-                .Append(lnTemp.ToString.PadLeft(10))
+                .Append(p.WorkingSet64.ToString.PadLeft(10))
                 .Append(" ")
-                lnTemp = p.PagedMemorySize64
-                .Append(lnTemp.ToString.PadLeft(10))
+                .Append(p.PagedMemorySize64.ToString.PadLeft(10))
                 .Append(" ")
 
-                Dim lnThreadCount As Integer = p.Threads.Count
-                .Append(lnThreadCount.ToString.PadLeft(3, "0"))
+                .Append(p.Threads.Count.ToString.PadLeft(3, "0"))
                 .Append(" ")
 
-                Dim lTn As Integer = Thread.CurrentThread.ManagedThreadId
-                .Append(lTn.ToString.PadLeft(4, "0"))
+                .Append(Thread.CurrentThread.ManagedThreadId.ToString.PadLeft(4, "0"))
                 .Append(" ")
 
                 .Append(Space(_IndentLevel * INDENT_SIZE))

@@ -14,8 +14,7 @@ Public Class frmEdit
             mnuRTFPaste.Enabled = Clipboard.ContainsText
             ' e.Location is relative to rtfText, so adding its offset gives form coordinates. A
             ' click at (5,5) becomes (15,91).
-            Dim g As Drawing.Point = PointToScreen(e.Location) + rtfText.Location
-            cmsRTF.Show(g)
+            cmsRTF.Show(PointToScreen(e.Location) + rtfText.Location)
         End If
     End Sub
 

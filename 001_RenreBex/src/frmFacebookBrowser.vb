@@ -14,13 +14,9 @@ Public Class frmFacebookBrowser
 
     Public Property FacebookAuthUri As Uri
 
-#Region " "
-
     Protected Friend Cancelled As Boolean = False
     Protected Friend OAuthCode As String = ""
     Protected Friend TokenExpires As Integer = 0
-
-#End Region
 
     Private WithEvents _browser As ChromiumWebBrowser
 
@@ -67,13 +63,11 @@ Public Class frmFacebookBrowser
         If Not Me.InvokeRequired Then
             ' Before Load the browser control does not exist yet, so the form is shown as a dialog.
             If Me._browser IsNot Nothing AndAlso Me._browser.InvokeRequired Then
-                Dim del As New MethodInvoker(AddressOf Me._browser.Show)
-                del.Invoke()
+                Me._browser.Show()
             Else
                 Me.ShowDialog()
             End If
         End If
-        Exit Sub
     End Sub
 
     Private Sub _browser_FrameLoadStart(sender As Object, e As CefSharp.FrameLoadStartEventArgs) Handles _browser.FrameLoadStart

@@ -291,11 +291,11 @@ Module modMain
                     ' the box gets a ratio above 1 and is enlarged.
                     If limgImage.Width > limgImage.Height Then
 
-                        lnRatio = CDbl(lfrmEdit.picImage.Width / limgImage.Width)
+                        lnRatio = lfrmEdit.picImage.Width / limgImage.Width
 
                     Else
 
-                        lnRatio = CDbl(lfrmEdit.picImage.Height / limgImage.Height)
+                        lnRatio = lfrmEdit.picImage.Height / limgImage.Height
 
                     End If
 
