@@ -116,8 +116,7 @@ Public Class FacebookPoster
             End Using
             GetLongLivedToken(UserAccessToken)
         Catch ex As Exception
-            Dim sMsg As String = ex.Message
-            ___PSDebug.Append(sMsg)
+            ___PSDebug.Append(ex.Message)
             Throw
         Finally
             ___PSDebug.ExitMethod()
@@ -248,11 +247,9 @@ Public Class FacebookPoster
                          Optional ByRef LocalImagePath As String = "",
                          Optional PageID As Decimal = 0) As Boolean
 
-        Dim msg As String
         ___PSDebug.EnterMethod()
         If String.IsNullOrEmpty(Message) AndAlso Not System.IO.File.Exists(LocalImagePath) Then
-            msg = "Message and image are empty"
-            ___PSDebug.ExitMethod(msg)
+            ___PSDebug.ExitMethod("Message and image are empty")
             Return False
         End If
 
@@ -271,15 +268,13 @@ Public Class FacebookPoster
             Next
         End If
 
-        msg = $"Using Access token expire at {tokenExpiry}"
-        ___PSDebug.Append(msg)
+        ___PSDebug.Append($"Using Access token expire at {tokenExpiry}")
 
         Try
             ' File.Exists returns False for an empty path, so the default gives a text post.
             If System.IO.File.Exists(LocalImagePath) Then
                 If Not FillImageParameters(LocalImagePath, Message, ops) Then
-                    msg = "FillImageParameters failed."
-                    ___PSDebug.ExitMethod(msg)
+                    ___PSDebug.ExitMethod("FillImageParameters failed.")
                     Return False
                 End If
                 ' Added after FillImageParameters, since Dictionary.Add throws on a duplicate key.
@@ -312,8 +307,7 @@ Public Class FacebookPoster
             If ex.InnerException IsNot Nothing Then
                 LastError &= vbLf & ex.InnerException.Message
             End If
-            msg = ex.Message
-            ___PSDebug.Append(msg)
+            ___PSDebug.Append(ex.Message)
             Post = False
         End Try
 
@@ -341,14 +335,12 @@ Public Class FacebookPoster
     ''' by Post.
     ''' </summary>
     Private Function FillImageParameters(ByRef LocalImagePath As String, ByRef ImageCaption As String, ByRef params As Dictionary(Of String, Object)) As Boolean
-        Dim MethodName As String = "Start " & System.Reflection.MethodBase.GetCurrentMethod().Name
-        ___PSDebug.Append(MethodName, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start " & System.Reflection.MethodBase.GetCurrentMethod().Name, DebugMode.Normal, DebugIndent.Indent)
 
         FillImageParameters = True
         Dim destFrm As ImageFormat = Nothing
         Dim Media As New FacebookMediaStream
         Dim ConvertedFile As String = ""
-        Dim msgStr As String
 
         Select Case Right(LocalImagePath.ToUpper, 4)
             Case ".JPG"
@@ -366,8 +358,7 @@ Public Class FacebookPoster
                 Media.ContentType = "image/jpeg"
             Case Else
                 FillImageParameters = False
-                msgStr = "Unsupported image format (" & LocalImagePath & ")"
-                ___PSDebug.Append(msgStr)
+                ___PSDebug.Append("Unsupported image format (" & LocalImagePath & ")")
         End Select
         If FillImageParameters Then
             Dim newImage As Image = Image.FromFile(LocalImagePath)
@@ -388,8 +379,7 @@ Public Class FacebookPoster
                 Else
                     usedRatio = hRatio
                 End If
-                msgStr = "Scaling image to " & Int(newImage.Width * usedRatio) & "x" & Int(newImage.Height * usedRatio)
-                ___PSDebug.Append(msgStr)
+                ___PSDebug.Append("Scaling image to " & Int(newImage.Width * usedRatio) & "x" & Int(newImage.Height * usedRatio))
                 ' The abort callback is required by the GetThumbnailImage signature.
                 Dim fullImage As Image = newImage
                 newImage = newImage.GetThumbnailImage(CInt(newImage.Width * usedRatio), CInt(newImage.Height * usedRatio), AddressOf ThumbAbort, IntPtr.Zero)
@@ -410,8 +400,7 @@ Public Class FacebookPoster
             ' Recorded so Close deletes it. The same path can be listed several times.
             _TempFiles.Add(ConvertedFile)
 
-            msgStr = "Reading file " & LocalImagePath
-            ___PSDebug.Append(msgStr)
+            ___PSDebug.Append("Reading file " & LocalImagePath)
 
             Media.FileName = Path.GetFileName(LocalImagePath)
             ' Read into memory so no handle stays open on the temp file, which the next upload of
@@ -424,8 +413,7 @@ Public Class FacebookPoster
             newImage.Dispose()
 
         End If
-        msgStr = "Finish " & System.Reflection.MethodBase.GetCurrentMethod().Name
-        ___PSDebug.Append(msgStr, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish " & System.Reflection.MethodBase.GetCurrentMethod().Name, DebugMode.Normal, DebugIndent.Outdent)
 
     End Function
     Private Function ThumbAbort() As Boolean
@@ -447,9 +435,7 @@ Public Class FacebookPoster
     ''' current-culture text and parsed back with Date.TryParse.
     ''' </summary>
     Private Sub WriteRegistryTokens()
-        Dim MsgStr As String
-        MsgStr = String.Format("UserAccessToken expires:{0} local, LastPageID:{1}", _UserTokenExpiryDateUtc.ToLocalTime, _LastPageID)
-        ___PSDebug.EnterMethod(MsgStr)
+        ___PSDebug.EnterMethod(String.Format("UserAccessToken expires:{0} local, LastPageID:{1}", _UserTokenExpiryDateUtc.ToLocalTime, _LastPageID))
         My.Computer.Registry.SetValue(_AuthRegKey, "UserAccessToken", UserAccessToken & "")
         My.Computer.Registry.SetValue(_AuthRegKey, "UserAccessTokenExpires", _UserTokenExpiryDateUtc & "")
         My.Computer.Registry.SetValue(_AuthRegKey, "LastPageID", _LastPageID)
@@ -487,14 +473,12 @@ Public Class FacebookPoster
             Date.TryParse(CStr(My.Computer.Registry.GetValue(_AuthRegKey, $"Page.{No}.AccessTokenExpiresUtc", Date.Now.ToUniversalTime)), pageExpiresUtc)
             If Not String.IsNullOrWhiteSpace(pageId & "") Then
                 _UserPages.Add(New FacebookPageDescriptor With {.AccessToken = CStr(pageToken), .PageName = CStr(pageName), .PageId = CStr(pageId), .ExpiryDateUtc = pageExpiresUtc})
-                Dim msgStr As String = $"Found access token for page id {pageId}, pagename {pageName}, expiry date {pageExpiresUtc}"
-                ___PSDebug.Append(msgStr)
+                ___PSDebug.Append($"Found access token for page id {pageId}, pagename {pageName}, expiry date {pageExpiresUtc}")
             End If
         Next
         ' Val turns a missing or non-numeric value into 0.
         _LastPageID = CLng(Val(My.Computer.Registry.GetValue(_AuthRegKey, "LastPageID", 0)))
-        Dim msg As String = $"UserAccessToken present: {Not String.IsNullOrWhiteSpace(UserAccessToken)}, Expires: {expiryDate.ToString}"
-        ___PSDebug.ExitMethod(DebugMode.Normal, msg)
+        ___PSDebug.ExitMethod(DebugMode.Normal, $"UserAccessToken present: {Not String.IsNullOrWhiteSpace(UserAccessToken)}, Expires: {expiryDate.ToString}")
     End Sub
 
     Public Property AuthRegKey As String
@@ -506,8 +490,7 @@ Public Class FacebookPoster
             ' than the assigned value, and assigning the getter's result back would double the
             ' prefix. Set this before Initialise and Close, because both registry passes use it.
             _AuthRegKey = "HKEY_CURRENT_USER\Software\PrinoVik\Utils\Facebook\" & value
-            Dim msgStr As String = "Set AuthRegKey - " & _AuthRegKey
-            ___PSDebug.Append(msgStr)
+            ___PSDebug.Append("Set AuthRegKey - " & _AuthRegKey)
 
         End Set
     End Property

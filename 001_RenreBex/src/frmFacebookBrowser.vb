@@ -39,8 +39,7 @@ Public Class frmFacebookBrowser
                 ' logged.
                 _browser.Load(FacebookAuthUri.ToString)
             Catch ex As Exception
-                Dim errMsg As String = ex.Message
-                ___PSDebug.Append(errMsg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append(ex.Message, DebugMode.Normal, DebugIndent.None)
             End Try
         Else
             lblInfo.Visible = True

@@ -100,15 +100,12 @@ Module modMain
 
         Next lstrCommandLine
 
-        Dim lstrDebug = ""
         ' Must run before any Append call, because it decides whether logging is on and sets the
         ' file path. The empty custom part gives a log named AppName.yyyyMMdd.log.
-        ___PSDebug.InitDebug(lstrDebug, lbDebug)
+        ___PSDebug.InitDebug("", lbDebug)
 
-        lstrDebug = StrDup(50, "-")
-        ___PSDebug.Append(lstrDebug)
-        lstrDebug = "App Started : " & lstrAllArgs
-        ___PSDebug.Append(lstrDebug)
+        ___PSDebug.Append(StrDup(50, "-"))
+        ___PSDebug.Append("App Started : " & lstrAllArgs)
 
         'The MUST exist and be < 10Mb or the message must be at least specified.
         '
@@ -116,8 +113,7 @@ Module modMain
            (Not My.Computer.FileSystem.FileExists(mstrImagePath)) Then
 
             ' There is neither a message nor an existing image file, so there is nothing to post.
-            lstrDebug = "App Closing: Either a message or a valid image path must be specified."
-            ___PSDebug.Append(lstrDebug)
+            ___PSDebug.Append("App Closing: Either a message or a valid image path must be specified.")
 
             ' Application.Exit does not return from Main, so Exit Sub is still needed to stop
             ' here.
@@ -128,15 +124,13 @@ Module modMain
 
             ' A message without an existing image carries on as a text-only run. Only the log
             ' records the missing file.
-            lstrDebug = "Image not found (" & mstrImagePath & ")"
-            ___PSDebug.Append(lstrDebug)
+            ___PSDebug.Append("Image not found (" & mstrImagePath & ")")
 
         ElseIf My.Computer.FileSystem.GetFileInfo(mstrImagePath).Length >= 10 * 1024 * 1024 Then
 
             ' The limit is 10 * 1024 * 1024 = 10,485,760 bytes, and a file of exactly that size is
             ' rejected.
-            lstrDebug = "App Closing: An image posted to Facebook must be less than 10Mb in size."
-            ___PSDebug.Append(lstrDebug)
+            ___PSDebug.Append("App Closing: An image posted to Facebook must be less than 10Mb in size.")
 
             Application.Exit()
             Exit Sub
@@ -145,8 +139,7 @@ Module modMain
 
         If String.IsNullOrEmpty(mstrAppAuthKey) Then
 
-            lstrDebug = "App Closing: AppAuthKey not specified."
-            ___PSDebug.Append(lstrDebug)
+            ___PSDebug.Append("App Closing: AppAuthKey not specified.")
             Application.Exit()
             Exit Sub
 
@@ -213,8 +206,7 @@ Module modMain
 
                 Catch ex As Exception
 
-                    lstrDebug = String.Format("Authorisation failure : {0}", ex.Message)
-                    ___PSDebug.Append(lstrDebug)
+                    ___PSDebug.Append(String.Format("Authorisation failure : {0}", ex.Message))
 
                     If mclsFacebook IsNot Nothing Then
 
@@ -314,8 +306,7 @@ Module modMain
 
                 End If
 
-                lstrDebug = "Opening edit post window"
-                ___PSDebug.Append(lstrDebug)
+                ___PSDebug.Append("Opening edit post window")
 
                 lfrmEdit.cboPages.Items.Clear()
 
@@ -409,9 +400,8 @@ Module modMain
                 ' /DELETEIMAGE.
                 If lfrmEdit.ShowDialog() <> DialogResult.OK Then
 
-                    lstrDebug = "Application closing - edit window cancelled"
                     ' Append ignores an outdent at level 0.
-                    ___PSDebug.Append(lstrDebug, DebugMode.Normal, DebugIndent.Outdent)
+                    ___PSDebug.Append("Application closing - edit window cancelled", DebugMode.Normal, DebugIndent.Outdent)
 
                     If mclsFacebook IsNot Nothing Then
 
@@ -479,8 +469,7 @@ Module modMain
 
                 Catch ex As Exception
 
-                    lstrDebug = "Error deleting image file : " & ex.Message
-                    ___PSDebug.Append(lstrDebug)
+                    ___PSDebug.Append("Error deleting image file : " & ex.Message)
 
                 End Try
 
@@ -488,8 +477,7 @@ Module modMain
 
         End If
 
-        lstrDebug = "Application closing."
-        ___PSDebug.Append(lstrDebug, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Application closing.", DebugMode.Normal, DebugIndent.Outdent)
 
         If mclsFacebook IsNot Nothing Then
 
@@ -527,11 +515,9 @@ Module modMain
         '
         Const C_PROC = "PostFacebookUpdate"
 
-        Dim lstrDebug = "Start " & C_PROC
-
         ' The indent here and the outdent at the end nest the lines in between one level deeper in
         ' the log.
-        ___PSDebug.Append(lstrDebug, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start " & C_PROC, DebugMode.Normal, DebugIndent.Indent)
 
         ' Runs in silent mode too; the form exists but is never shown.
         mfrmFacebook.lblInfo.Text = "Posting update..."
@@ -553,21 +539,18 @@ Module modMain
 
             End If
 
-            lstrDebug = "Error : " & mclsFacebook.LastError
-            ___PSDebug.Append(lstrDebug)
+            ___PSDebug.Append("Error : " & mclsFacebook.LastError)
 
         Else
 
             mfrmFacebook.lblInfo.Text = "Complete (OK)."
             mfrmFacebook.lblInfo.Refresh()
 
-            lstrDebug = "Succeeded"
-            ___PSDebug.Append(lstrDebug)
+            ___PSDebug.Append("Succeeded")
 
         End If
 
-        lstrDebug = "Finish " & C_PROC
-        ___PSDebug.Append(lstrDebug, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish " & C_PROC, DebugMode.Normal, DebugIndent.Outdent)
 
     End Sub
 
@@ -583,8 +566,7 @@ Module modMain
 
         If lexException IsNot Nothing Then
 
-            Dim lstrDebug = "UNHANDLED EXCEPTION: " & lexException.Message & Environment.NewLine & lexException.StackTrace
-            ___PSDebug.Append(lstrDebug)
+            ___PSDebug.Append("UNHANDLED EXCEPTION: " & lexException.Message & Environment.NewLine & lexException.StackTrace)
 
             If mclsFacebook IsNot Nothing Then
 

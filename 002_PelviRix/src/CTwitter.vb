@@ -46,10 +46,7 @@ Public Class CTwitter
 
     Public Function PostTweet(ByRef strTweet As String) As Boolean
 
-        Dim msg As String
-
-        msg = "Start CTwitter.PostTweet: " & strTweet
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.PostTweet: " & strTweet, DebugMode.Normal, DebugIndent.Indent)
 
         Try
 
@@ -58,8 +55,7 @@ Public Class CTwitter
 
             mTwitterContext.UpdateStatus(strTweet)
 
-            msg = "Tweet posted"
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Tweet posted", DebugMode.Normal, DebugIndent.None)
             PostTweet = True
 
         Catch ex As Exception
@@ -81,16 +77,13 @@ Public Class CTwitter
 
         End Try
 
-        msg = "Finish CTwitter.PostTweet"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.PostTweet", DebugMode.Normal, DebugIndent.Outdent)
 
     End Function
 
     Public Function GetLatestTweet(ByVal UserName As String) As QuareraTweet
 
-        Dim msg As String
-        msg = "Start CTwitter.GetLatestTweet for " & UserName
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.GetLatestTweet for " & UserName, DebugMode.Normal, DebugIndent.Indent)
 
         Dim Tweet As QuareraTweet = Nothing
 
@@ -121,8 +114,7 @@ Public Class CTwitter
                 Tweet.User = tweet1.ScreenName
                 Tweet.Status = enTweetStatus.OK
 
-                msg = "Got Tweet : " & Tweet.Text
-                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append("Got Tweet : " & Tweet.Text, DebugMode.Normal, DebugIndent.None)
 
             Next
 
@@ -131,13 +123,11 @@ Public Class CTwitter
             msLastError.Clear()
             msLastError.Append(ex.Message)
 
-            msg = "Error getting Tweet : " & ex.Message
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Error getting Tweet : " & ex.Message, DebugMode.Normal, DebugIndent.None)
 
         End Try
 
-        msg = "Finish CTwitter.GetLatestTweet"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.GetLatestTweet", DebugMode.Normal, DebugIndent.Outdent)
 
         Return Tweet
 
@@ -145,16 +135,13 @@ Public Class CTwitter
 
     Public Function GetTweetsSinceID(ByVal UserName As String, ByVal TweetID As String) As List(Of QuareraTweet)
 
-        Dim msg As String
-        msg = "Start CTwitter.GetTweetsSinceID for " & UserName
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.GetTweetsSinceID for " & UserName, DebugMode.Normal, DebugIndent.Indent)
 
         Dim Tweets As New List(Of QuareraTweet)
 
         Try
 
-            msg = "Creating context"
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Creating context", DebugMode.Normal, DebugIndent.None)
 
             mTwitterContext = New TwitterContext(mTwitterAuthoriser)
 
@@ -165,8 +152,7 @@ Public Class CTwitter
                 SinceID = 0
             End If
 
-            msg = "Retrieving Tweets"
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Retrieving Tweets", DebugMode.Normal, DebugIndent.None)
 
             ' Ordered by CreatedAt ascending, so the list starts with the oldest post.
             Dim response As TwitterQueryable(Of Status) =
@@ -181,8 +167,7 @@ Public Class CTwitter
             Dim newTweet As QuareraTweet
             Dim TweetMedia As List(Of LinqToTwitter.MediaEntity)
 
-            msg = "Enumerating Tweets"
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Enumerating Tweets", DebugMode.Normal, DebugIndent.None)
 
             For Each Tweet In response
 
@@ -194,11 +179,9 @@ Public Class CTwitter
                 ' error.
                 newTweet.ID = Tweet.StatusID
 
-                msg = "Got Tweet : " & newTweet.Text
-                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append("Got Tweet : " & newTweet.Text, DebugMode.Normal, DebugIndent.None)
 
-                msg = "Enumerating Media URLs"
-                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append("Enumerating Media URLs", DebugMode.Normal, DebugIndent.None)
 
                 TweetMedia = Tweet.Entities.MediaEntities
                 ' Only the first photo entity is downloaded, because of the Exit For. Other media
@@ -207,8 +190,7 @@ Public Class CTwitter
 
                     If Media.Type.ToUpper = "PHOTO" Then
                         newTweet.LocalImagePath = GetImage(Media.MediaUrl)
-                        msg = "Found image : " & newTweet.LocalImagePath
-                        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                        ___PSDebug.Append("Found image : " & newTweet.LocalImagePath, DebugMode.Normal, DebugIndent.None)
                         Exit For
                     End If
 
@@ -225,13 +207,11 @@ Public Class CTwitter
             msLastError.Clear()
             msLastError.Append(ex.Message)
 
-            msg = "Error getting Tweets : " & ex.Message
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Error getting Tweets : " & ex.Message, DebugMode.Normal, DebugIndent.None)
 
         End Try
 
-        msg = "Finish CTwitter.GetTweetsSinceID"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.GetTweetsSinceID", DebugMode.Normal, DebugIndent.Outdent)
 
         Return Tweets
 
@@ -239,33 +219,25 @@ Public Class CTwitter
 
     Private Sub WriteRegAccessTokens()
 
-        Dim msg As String
-
-        msg = "Start CTwitter.WriteRegAccessTokens"
-
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.WriteRegAccessTokens", DebugMode.Normal, DebugIndent.Indent)
 
         My.Computer.Registry.SetValue(mstrAuthRegKey, "AccessToken", mstrAccessToken)
         My.Computer.Registry.SetValue(mstrAuthRegKey, "OAuthToken", mstrOAuthToken)
 
-        msg = "Finish CTwitter.WriteRegAccessTokens"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.WriteRegAccessTokens", DebugMode.Normal, DebugIndent.Outdent)
 
     End Sub
 
     Private Sub ReadRegAccessTokens()
 
-        Dim msg As String
-        msg = "Start CTwitter.ReadRegAccessTokens"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.ReadRegAccessTokens", DebugMode.Normal, DebugIndent.Indent)
 
         ' Registry.GetValue returns the "" default when the value name is missing. It returns
         ' Nothing when the key itself doesn't exist, so these fields can end up as Nothing.
         mstrAccessToken = My.Computer.Registry.GetValue(mstrAuthRegKey, "AccessToken", "")
         mstrOAuthToken = My.Computer.Registry.GetValue(mstrAuthRegKey, "OAuthToken", "")
 
-        msg = "Finish CTwitter.ReadRegAccessTokens"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.ReadRegAccessTokens", DebugMode.Normal, DebugIndent.Outdent)
 
     End Sub
 
@@ -274,10 +246,7 @@ Public Class CTwitter
         ' Returns "" with nothing logged.
         If String.IsNullOrEmpty(MediaURL) Then Return ""
 
-        Dim msg As String
-
-        msg = "Start CTwitter.GetImage (" & MediaURL & ")"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.GetImage (" & MediaURL & ")", DebugMode.Normal, DebugIndent.Indent)
 
         Dim SupportedFiles As New List(Of String)
 
@@ -300,8 +269,7 @@ Public Class CTwitter
 
         If Not bOK Then
 
-            msg = "Finish CTwitter.GetImage (Unsupported file extension)"
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+            ___PSDebug.Append("Finish CTwitter.GetImage (Unsupported file extension)", DebugMode.Normal, DebugIndent.Outdent)
             Return ""
 
         End If
@@ -313,13 +281,11 @@ Public Class CTwitter
 
         Try
 
-            msg = "Downloading to " & sTempFileName
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Downloading to " & sTempFileName, DebugMode.Normal, DebugIndent.None)
 
             wc.DownloadFile(MediaURL, sTempFileName)
 
-            msg = "Downloaded OK"
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Downloaded OK", DebugMode.Normal, DebugIndent.None)
 
             Dim NewFileName As String = My.Computer.FileSystem.GetFileInfo(sTempFileName).Name
             ' This swaps the temp name's ".tmp" for the URL's extension. For example, "tmp1A2B.tmp"
@@ -343,8 +309,7 @@ Public Class CTwitter
             msLastError.Clear()
             msLastError.Append(ex.Message)
 
-            msg = "Error downloading file : " & ex.Message
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Error downloading file : " & ex.Message, DebugMode.Normal, DebugIndent.None)
 
             ' Removes the temp file GetTempFileName created. Delete does nothing if it is gone.
             IO.File.Delete(sTempFileName)
@@ -352,8 +317,7 @@ Public Class CTwitter
 
         End Try
 
-        msg = "Finish CTwitter.GetImage with " & sLocalPath
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.GetImage with " & sLocalPath, DebugMode.Normal, DebugIndent.Outdent)
 
         Return sLocalPath
 
@@ -363,9 +327,7 @@ Public Class CTwitter
 
         'does the user already have an access token (ie. have they already authorised?)
 
-        Dim msg As String
-        msg = "Start CTwitter.Authorise"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.Authorise", DebugMode.Normal, DebugIndent.Indent)
 
         ' The tokens are cleared before CreateAuthoriser copies them into new credentials, so the
         ' new authoriser starts with no stored tokens.
@@ -379,8 +341,7 @@ Public Class CTwitter
         ' mTwitterAuthoriser is Nothing.
         If Not mTwitterAuthoriser.IsAuthorized Then
 
-            msg = "Authorising..."
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Authorising...", DebugMode.Normal, DebugIndent.None)
 
             Try
 
@@ -391,11 +352,9 @@ Public Class CTwitter
                 msLastError.Clear()
                 msLastError.Append(ex.Message)
 
-                msg = "Authorisation error : " & ex.Message
-                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+                ___PSDebug.Append("Authorisation error : " & ex.Message, DebugMode.Normal, DebugIndent.None)
 
-                msg = "Finish CTwitter.Authorise"
-                ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+                ___PSDebug.Append("Finish CTwitter.Authorise", DebugMode.Normal, DebugIndent.Outdent)
                 ' On failure it returns before the registry write, so stored tokens are left as
                 ' they were.
                 Return False
@@ -404,21 +363,18 @@ Public Class CTwitter
 
         End If
 
-        msg = "Authorised"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+        ___PSDebug.Append("Authorised", DebugMode.Normal, DebugIndent.None)
 
         ' This also runs when stored tokens already authorised the session, so every successful
         ' call rewrites the registry.
         mstrAccessToken = mTwitterAuthoriser.Credentials.AccessToken
         mstrOAuthToken = mTwitterAuthoriser.Credentials.OAuthToken
 
-        msg = "Saving reg tokens"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+        ___PSDebug.Append("Saving reg tokens", DebugMode.Normal, DebugIndent.None)
 
         WriteRegAccessTokens()
 
-        msg = "Finish CTwitter.Authorise"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.Authorise", DebugMode.Normal, DebugIndent.Outdent)
         Return mTwitterAuthoriser.IsAuthorized
 
     End Function
@@ -444,10 +400,7 @@ Public Class CTwitter
 
     Public Function Initialise() As Boolean
 
-        Dim msg As String
-
-        msg = "Start CTwitter.Initialise"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.Initialise", DebugMode.Normal, DebugIndent.Indent)
         ' Only Initialise clears LastError on entry. Successful calls elsewhere leave the previous
         ' message in place.
         msLastError.Clear()
@@ -467,24 +420,19 @@ Public Class CTwitter
 
         Catch ex As Exception
 
-            msg = "Error : " & ex.Message
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Error : " & ex.Message, DebugMode.Normal, DebugIndent.None)
             msLastError.Append(ex.Message)
             Initialise = False
 
         End Try
 
-        msg = "Finish CTwitter.Initialise"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.Initialise", DebugMode.Normal, DebugIndent.Outdent)
 
     End Function
 
     Private Sub CreateAuthoriser()
 
-        Dim msg As String
-
-        msg = "Start CTwitter.CreateAuthoriser"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Indent)
+        ___PSDebug.Append("Start CTwitter.CreateAuthoriser", DebugMode.Normal, DebugIndent.Indent)
 
         'do the Twitter authentication stuff here and get it out of the way!
 
@@ -492,8 +440,7 @@ Public Class CTwitter
 
         mTwitterAuthoriser.UseCompression = True
 
-        msg = "Setting credentials"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+        ___PSDebug.Append("Setting credentials", DebugMode.Normal, DebugIndent.None)
 
         Dim credentials = New InMemoryCredentials()
 
@@ -516,8 +463,7 @@ Public Class CTwitter
         mTwitterAuthoriser.GoToTwitterAuthorization =
             Sub(pagelink)
 
-                Dim strMsg As String = "Start GoToTwitterAuthorization"
-                ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Indent)
+                ___PSDebug.Append("Start GoToTwitterAuthorization", DebugMode.Normal, DebugIndent.Indent)
 
                 'use whatever code or mechanism you like to go to the twitter 
                 'authorization page and return when the user has authorized your app
@@ -527,16 +473,14 @@ Public Class CTwitter
                 ' that same form.
                 mfrmBrowser.ShowDialog()
 
-                strMsg = "Finish GoToTwitterAuthorization"
-                ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                ___PSDebug.Append("Finish GoToTwitterAuthorization", DebugMode.Normal, DebugIndent.Outdent)
 
             End Sub
 
         mTwitterAuthoriser.GetPin =
             Function()
 
-                Dim strMsg As String = "Start GetPin"
-                ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Indent)
+                ___PSDebug.Append("Start GetPin", DebugMode.Normal, DebugIndent.Indent)
 
                 'use whatever code or mechanism you like to present a 
                 'PIN entry form to the user and return the user-entered value
@@ -544,24 +488,20 @@ Public Class CTwitter
                 If Not mfrmBrowser Is Nothing Then
                     ' A cancelled browser or a missing form yields an empty PIN.
                     If mfrmBrowser.Cancelled Then
-                        strMsg = "Finish GetPin - Browser Cancelled"
-                        ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                        ___PSDebug.Append("Finish GetPin - Browser Cancelled", DebugMode.Normal, DebugIndent.Outdent)
                         Return ""
                     Else
-                        strMsg = "Finish GetPin - OK"
-                        ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                        ___PSDebug.Append("Finish GetPin - OK", DebugMode.Normal, DebugIndent.Outdent)
                         Return mfrmBrowser.txtPIN.Text
                     End If
                 Else
-                    strMsg = "Finish GetPin - No Browser"
-                    ___PSDebug.Append(strMsg, DebugMode.Normal, DebugIndent.Outdent)
+                    ___PSDebug.Append("Finish GetPin - No Browser", DebugMode.Normal, DebugIndent.Outdent)
                     Return ""
                 End If
 
             End Function
 
-        msg = "Finish CTwitter.CreateAuthoriser"
-        ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.Outdent)
+        ___PSDebug.Append("Finish CTwitter.CreateAuthoriser", DebugMode.Normal, DebugIndent.Outdent)
 
     End Sub
 
@@ -611,8 +551,7 @@ Public Class CTwitter
             ' The getter returns this full path, not the value that was set.
             mstrAuthRegKey = "HKEY_CURRENT_USER\Software\PrinoVik\Utils\Tweeter\" & value
 
-            Dim msg As String = "Set AuthRegKey - " & mstrAuthRegKey
-            ___PSDebug.Append(msg, DebugMode.Normal, DebugIndent.None)
+            ___PSDebug.Append("Set AuthRegKey - " & mstrAuthRegKey, DebugMode.Normal, DebugIndent.None)
 
         End Set
     End Property
