@@ -107,11 +107,11 @@ Public Class CTwitter
 
             ' If more than one item comes back, the last one overwrites the fields. ID and
             ' LocalImagePath are never set here.
-            For Each tweet1 In recenttweets
+            For Each recentTweet In recenttweets
 
-                Tweet.DateCreated = tweet1.CreatedAt
-                Tweet.Text = tweet1.Text
-                Tweet.User = tweet1.ScreenName
+                Tweet.DateCreated = recentTweet.CreatedAt
+                Tweet.Text = recentTweet.Text
+                Tweet.User = recentTweet.ScreenName
                 Tweet.Status = enTweetStatus.OK
 
                 ___PSDebug.Append("Got Tweet : " & Tweet.Text, DebugMode.Normal, DebugIndent.None)
